@@ -31,13 +31,13 @@ Public Class clsAlertScanner
     ''' <summary>
     ''' RSA Parameter for encryption and decryption password
     ''' </summary>
-    Public g_D_RSA_Parameter As Byte() = New Byte(127) {}           'placeholder: RSA key data
-    Public g_DP_RSA_Parameter As Byte() = New Byte(63) {}           'placeholder: RSA key data
-    Public g_DQ_RSA_Parameter As Byte() = New Byte(63) {}           'placeholder: RSA key data
-    Public g_InverseQ_RSA_Parameter As Byte() = New Byte(63) {}     'placeholder: RSA key data
-    Public g_Modulus_RSA_Parameter As Byte() = New Byte(127) {}     'placeholder: RSA key data
-    Public g_P_RSA_Parameter As Byte() = New Byte(63) {}            'placeholder: RSA key data
-    Public g_Q_RSA_Parameter As Byte() = New Byte(63) {}            'placeholder: RSA key data
+    Public g_D_RSA_Parameter As Byte() = New Byte() {80, 220, 145, 97, 190, 193, 241, 193, 57, 5, 53, 172, 167, 110, 87, 200, 172, 12, 8, 60, 124, 134, 53, 1, 32, 229, 188, 233, 53, 16, 38, 151, 251, 77, 255, 141, 208, 194, 137, 214, 206, 156, 29, 136, 29, 44, 231, 92, 114, 8, 199, 110, 240, 87, 198, 190, 152, 179, 24, 183, 235, 149, 87, 163, 203, 230, 71, 68, 96, 108, 156, 199, 20, 183, 110, 206, 153, 89, 174, 222, 77, 229, 140, 150, 125, 38, 136, 214, 204, 38, 70, 21, 181, 147, 185, 16, 188, 195, 54, 138, 137, 62, 187, 110, 144, 21, 40, 110, 252, 206, 84, 157, 250, 235, 126, 126, 174, 185, 243, 247, 167, 64, 1, 120, 251, 138, 176, 249}
+    Public g_DP_RSA_Parameter As Byte() = New Byte() {80, 214, 134, 246, 187, 11, 36, 22, 67, 253, 84, 217, 231, 17, 191, 30, 100, 117, 248, 159, 3, 2, 158, 18, 214, 129, 35, 47, 38, 118, 0, 236, 75, 72, 166, 74, 194, 129, 231, 89, 91, 227, 224, 154, 72, 191, 131, 1, 127, 235, 197, 188, 232, 43, 236, 243, 79, 96, 118, 170, 138, 134, 200, 229}
+    Public g_DQ_RSA_Parameter As Byte() = New Byte() {159, 196, 187, 251, 247, 162, 202, 65, 174, 95, 126, 67, 175, 35, 137, 149, 92, 237, 146, 133, 166, 232, 17, 147, 127, 134, 197, 162, 191, 23, 112, 83, 125, 156, 239, 147, 70, 72, 0, 253, 178, 16, 18, 64, 149, 229, 171, 44, 13, 164, 43, 125, 192, 6, 194, 36, 165, 135, 88, 149, 105, 26, 28, 19}
+    Public g_InverseQ_RSA_Parameter As Byte() = New Byte() {193, 223, 104, 176, 74, 35, 130, 180, 39, 199, 146, 199, 96, 76, 108, 190, 66, 191, 205, 209, 58, 206, 255, 63, 178, 129, 189, 103, 151, 164, 96, 173, 243, 39, 247, 82, 108, 118, 246, 173, 135, 216, 242, 199, 220, 172, 229, 78, 4, 75, 220, 70, 172, 10, 198, 92, 100, 222, 252, 74, 75, 57, 197, 55}
+    Public g_Modulus_RSA_Parameter As Byte() = New Byte() {158, 59, 253, 161, 255, 63, 159, 166, 142, 194, 126, 203, 136, 144, 157, 147, 245, 234, 94, 189, 228, 234, 95, 56, 208, 225, 223, 199, 224, 242, 31, 177, 64, 153, 21, 10, 197, 199, 143, 251, 106, 200, 174, 189, 115, 80, 175, 84, 92, 73, 45, 151, 231, 135, 165, 249, 64, 254, 70, 147, 100, 19, 65, 174, 224, 220, 95, 119, 172, 183, 117, 253, 163, 34, 89, 98, 117, 171, 17, 3, 246, 114, 196, 44, 38, 143, 165, 117, 252, 211, 52, 13, 112, 200, 155, 144, 104, 236, 26, 221, 117, 207, 229, 222, 138, 175, 201, 55, 103, 218, 186, 199, 52, 47, 183, 171, 43, 107, 41, 50, 251, 203, 62, 184, 105, 193, 9, 131}
+    Public g_P_RSA_Parameter As Byte() = New Byte() {206, 236, 151, 29, 104, 24, 181, 90, 81, 247, 99, 176, 206, 248, 228, 136, 220, 25, 12, 66, 38, 8, 38, 94, 188, 19, 229, 1, 139, 216, 91, 197, 176, 91, 216, 81, 153, 50, 220, 211, 165, 200, 110, 114, 220, 44, 18, 135, 39, 71, 50, 192, 55, 113, 27, 163, 157, 53, 149, 138, 226, 186, 8, 77}
+    Public g_Q_RSA_Parameter As Byte() = New Byte() {195, 195, 49, 222, 241, 210, 116, 51, 172, 200, 115, 19, 96, 98, 192, 166, 53, 87, 141, 47, 71, 189, 57, 160, 241, 11, 92, 253, 44, 193, 185, 77, 116, 119, 2, 143, 198, 237, 0, 3, 78, 186, 44, 237, 47, 165, 223, 8, 0, 108, 24, 224, 218, 148, 61, 66, 185, 21, 43, 129, 103, 59, 65, 15}
     Public g_Exponent_RSA_Parameter As Byte() = New Byte() {1, 0, 1}
 #End Region
 
@@ -77,12 +77,12 @@ Public Class clsAlertScanner
                 'Support on Window Vista and Window 7 and above using SHA
                 Dim toEncryptedArray() As Byte
                 toEncryptedArray = objRSACryptoService.Encrypt(byteUnicodeString, True)
-                strEncryptedValue = Convert.ToBase64String(toEncryptedArray, 0, toEncryptedArray.Length)
+                strEncryptedValue = System.Convert.ToBase64String(toEncryptedArray, 0, toEncryptedArray.Length)
             Else
                 'Support on Window Xp using SHA1
                 Dim toEncryptedArray() As Byte
                 toEncryptedArray = objRSACryptoService.Encrypt(byteUnicodeString, False)
-                strEncryptedValue = Convert.ToBase64String(toEncryptedArray, 0, toEncryptedArray.Length)
+                strEncryptedValue = System.Convert.ToBase64String(toEncryptedArray, 0, toEncryptedArray.Length)
             End If
 
             Return strEncryptedValue
