@@ -555,6 +555,7 @@ Public Class clsAlertScanner
                 message.Subject = m_strEmailSubject
                 message.Body = dt.Rows(i)("msg_body").ToString
                 message.IsBodyHtml = True
+                message.BodyEncoding = System.Text.Encoding.GetEncoding("iso-8859-1") ' the charset the body declares; sent quoted-printable, its one long line stays under SMTP's 1000-character limit
                 message.From = New System.Net.Mail.MailAddress(m_strSenderEmailAddress, m_strSenderDisplayName)
                 message.To.Add(New System.Net.Mail.MailAddress(dt.Rows(i)("email").ToString))
                 message.Priority = MailPriority.High
