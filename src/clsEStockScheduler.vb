@@ -438,7 +438,7 @@ Public Class clsEStockScheduler
                         Dim bakfilename As String = String.Empty
 
                         '4) the bak file name which created on daily basis
-                        bakfilename = dir & "\" & fname & ".bak "
+                        bakfilename = dir & "\" & fname & ".bak"
 
                         '5) check file existence
                         If File.Exists(bakfilename) Then
@@ -458,7 +458,7 @@ Public Class clsEStockScheduler
                         ' Overwriting is allowed, so a name reused by the rotation, such as last
                         ' week's same weekday, replaces the older copy.
                         My.Computer.FileSystem.CopyFile(dir & "\" & fname & ".bak", g_strBackupDir & fname & ".bak", True)
-                        My.Computer.FileSystem.DeleteFile(dir & "\" & fname & ".bak ", FileIO.UIOption.AllDialogs, FileIO.RecycleOption.DeletePermanently)
+                        My.Computer.FileSystem.DeleteFile(dir & "\" & fname & ".bak", FileIO.UIOption.AllDialogs, FileIO.RecycleOption.DeletePermanently)
                         fname = Nothing
                     Next
                     dcmd.Dispose()

@@ -11,6 +11,7 @@ Public Class AlertMailTests
     ''' <summary>Pending alerts of company 1 (alert 1, ann) and company 2 (alert 2, bob), mailed through port.</summary>
     Private Function Setup(ByVal port As Integer) As clsAlertScanner
         Dim scanner As New clsAlertScanner()
+        If Directory.Exists(MailDir) Then Array.ForEach(Directory.GetFiles(MailDir), AddressOf File.Delete)
         Clear("alert_configuration", "company_profile", "alert_user_email")
         Clear(TriggerTables)
         Exec("insert into alert_configuration (smtp, port_no, email_address, email_displayname, email_subject, user_name, password) values ('127.0.0.1', @p0, 'alerts@estock.test', 'Stock Alerts', 'Daily Alerts', 'alerts', @p1)", port, scanner.EncryptRSA("pw"))
@@ -31,9 +32,8 @@ Public Class AlertMailTests
     <Fact>
     Public Sub SendsOneDigestPerRecipientAndMarksItSent()
         Dim alerts As clsAlertScanner = Setup(2525)
-        Dim before As Integer = Mails().Length
         Assert.True(alerts.SendAlertMsgToMailBox())
-        Dim sent As String() = Mails().Skip(before).ToArray()
+        Dim sent As String() = Mails()
         Assert.Equal(2, sent.Length)
         Dim ann As String = sent.Single(Function(m) m.Contains("To: ann@acme.test"))
         Dim bob As String = sent.Single(Function(m) m.Contains("To: bob@beta.test"))
@@ -49,16 +49,15 @@ Public Class AlertMailTests
             Assert.Equal(0, Query("select id from " & table & " where email_sent = 0").Rows.Count)
         Next
         alerts.SendAlertMsgToMailBox()
-        Assert.Equal(before + 2, Mails().Length)
+        Assert.Equal(2, Mails().Length)
     End Sub
 
     <Fact>
     Public Sub SendsNothingWithoutConfigurationOrServer()
         Dim scanner As clsAlertScanner = Setup(2525)
-        Dim before As Integer = Mails().Length
         Clear("alert_configuration")
         Assert.False(scanner.SendAlertMsgToMailBox())
-        Assert.Equal(before, Mails().Length)
+        Assert.Empty(Mails())
 
         Dim closed As New TcpListener(IPAddress.Loopback, 0)
         closed.Start()
