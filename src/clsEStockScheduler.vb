@@ -442,7 +442,9 @@ Public Class clsEStockScheduler
 
                         '5) check file existence
                         If File.Exists(bakfilename) Then
-                            My.Computer.FileSystem.DeleteFile(bakfilename, FileIO.UIOption.AllDialogs, FileIO.RecycleOption.DeletePermanently)
+                            ' UICancelOption.ThrowException is the 3-argument overload's default; Mono's
+                            ' 3-argument overload deletes a directory of that name instead of the file.
+                            My.Computer.FileSystem.DeleteFile(bakfilename, FileIO.UIOption.AllDialogs, FileIO.RecycleOption.DeletePermanently, FileIO.UICancelOption.ThrowException)
                         End If
 
                         '6) run backup database sql
@@ -458,7 +460,7 @@ Public Class clsEStockScheduler
                         ' Overwriting is allowed, so a name reused by the rotation, such as last
                         ' week's same weekday, replaces the older copy.
                         My.Computer.FileSystem.CopyFile(dir & "\" & fname & ".bak", g_strBackupDir & fname & ".bak", True)
-                        My.Computer.FileSystem.DeleteFile(dir & "\" & fname & ".bak", FileIO.UIOption.AllDialogs, FileIO.RecycleOption.DeletePermanently)
+                        My.Computer.FileSystem.DeleteFile(dir & "\" & fname & ".bak", FileIO.UIOption.AllDialogs, FileIO.RecycleOption.DeletePermanently, FileIO.UICancelOption.ThrowException)
                         fname = Nothing
                     Next
                     dcmd.Dispose()
