@@ -38,6 +38,8 @@ Public Class SchedulerTests
             Assert.False(ColumnExists(table, "data_archive_time") OrElse ColumnExists(table, "total_run_time"))
         Next
         Assert.False(scheduler.IsTodayBackupDone())
+        Exec("update chronos_system set last_backup_time = @p0", Date.Now.AddDays(-1))
+        Assert.False(scheduler.IsTodayBackupDone())
         Assert.True(scheduler.UpdateLastBackupTime())
         Assert.True(scheduler.IsTodayBackupDone())
         Assert.True(scheduler.IsColumnExists(New SqlConnection(ConnectionString), "chronos_system", "last_backup_time"))
