@@ -6,7 +6,6 @@ Imports Xunit
 
 Public Class AlertMailTests
     Private Shared ReadOnly MailDir As String = Path.Combine(If(Environment.GetEnvironmentVariable("ESTOCK_RUN"), "/tmp/estock-standins"), "mail", "new")
-    Private Shared ReadOnly TriggerTables As String() = {"alert_trigger_msg_inventory", "alert_trigger_msg_shelf_life", "alert_trigger_msg_reserve"}
 
     ''' <summary>Pending alerts of company 1 (alert 1, ann) and company 2 (alert 2, bob), mailed through port.</summary>
     Private Function Setup(ByVal port As Integer) As clsAlertScanner

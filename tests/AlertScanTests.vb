@@ -4,7 +4,6 @@ Imports Xunit
 <Assembly: CollectionBehavior(DisableTestParallelization:=True)>
 
 Public Class AlertScanTests
-    Private Shared ReadOnly TriggerTables As String() = {"alert_trigger_msg_inventory", "alert_trigger_msg_shelf_life", "alert_trigger_msg_reserve"}
 
     <Fact>
     Public Sub ReadsScanTimeAndConfiguration()

@@ -41,9 +41,7 @@ Public Class BackupTests
         Assert.Equal(Status.Success, New clsEStockScheduler().ExecuteAllMaintenanceTask(msg))
 
         Assert.True(New FileInfo(Path.Combine(folder, TodaysFile)).Length > 0)
-        Assert.Equal({"1 X A", "1 Y'Q B", "1 Z C", "2 X A2", "2 Y'Q B2", "2 Z C2"}, SchedulerTests.Ranks("select company_id, item_code, rank_desc from item_hit_rank"))
-        Assert.Equal({"L'2 B", "L1 A", "L3 C"}, SchedulerTests.Ranks("select lct_code, rank_desc from location_hit_rank"))
-        Assert.Equal({"X L1 A", "X L3 C", "Y'Q L1 B"}, SchedulerTests.Ranks("select item_code, lct_code, rank_desc from item_hitrank_perloc"))
+        SchedulerTests.AssertRanked()
         Assert.Equal(1, Query("select * from inventory_hist where log_date >= @p0", Date.Today).Rows.Count)
         Assert.Equal(6, Query("select * from item_hit_rank_archive where log_date >= @p0 and rank_desc <> ''", Date.Today).Rows.Count)
     End Sub

@@ -61,7 +61,14 @@ Public Class SchedulerTests
         Exec("insert into item_hitrank_perloc (item_code, item_uom, lct_code, hit, company_id) values ('X', 'PCS', 'L1', 50, 1), ('Y''Q', 'PCS', 'L1', 30, 1), ('X', 'PCS', 'L3', 20, 1)")
     End Sub
 
-    Public Shared Function Ranks(ByVal sql As String) As String()
+    ''' <summary>The ranks that SetUpRanks' hits and bands give.</summary>
+    Public Shared Sub AssertRanked()
+        Assert.Equal({"1 X A", "1 Y'Q B", "1 Z C", "2 X A2", "2 Y'Q B2", "2 Z C2"}, Ranks("select company_id, item_code, rank_desc from item_hit_rank"))
+        Assert.Equal({"L'2 B", "L1 A", "L3 C"}, Ranks("select lct_code, rank_desc from location_hit_rank"))
+        Assert.Equal({"X L1 A", "X L3 C", "Y'Q L1 B"}, Ranks("select item_code, lct_code, rank_desc from item_hitrank_perloc"))
+    End Sub
+
+    Private Shared Function Ranks(ByVal sql As String) As String()
         Return Query(sql).Rows.Cast(Of DataRow).Select(Function(r) String.Join(" ", r.ItemArray)).OrderBy(Function(s) s, StringComparer.Ordinal).ToArray()
     End Function
 
@@ -73,9 +80,7 @@ Public Class SchedulerTests
         Assert.Equal(Status.Success, scheduler.UpdateLocationHitRankTable())
         Assert.Equal(Status.Success, scheduler.UpdateItemHitRankPerLocTable())
 
-        Assert.Equal({"1 X A", "1 Y'Q B", "1 Z C", "2 X A2", "2 Y'Q B2", "2 Z C2"}, Ranks("select company_id, item_code, rank_desc from item_hit_rank"))
-        Assert.Equal({"L'2 B", "L1 A", "L3 C"}, Ranks("select lct_code, rank_desc from location_hit_rank"))
-        Assert.Equal({"X L1 A", "X L3 C", "Y'Q L1 B"}, Ranks("select item_code, lct_code, rank_desc from item_hitrank_perloc"))
+        AssertRanked()
         For Each table As String In {"work_space_item_hit_rank", "work_space_location_hit_rank", "work_space_item_hitrank_perloc"}
             Assert.Equal(0, Query("select * from " & table).Rows.Count)
         Next

@@ -196,21 +196,14 @@ Public Class TdsSession
                 Dim length As UShort = reader.ReadUInt16()
                 If length = &HFFFF Then Return DBNull.Value
                 Return Encoding.Unicode.GetString(reader.ReadBytes(length))
-            Case &H26, &H6D, &H68, &H6F ' INTN, FLTN, BITN, DATETIMN
+            Case &H26, &H6D, &H6F ' INTN, FLTN, DATETIMN
                 reader.ReadByte()
                 Dim length As Byte = reader.ReadByte()
                 If length = 0 Then Return DBNull.Value
                 Dim data As Byte() = reader.ReadBytes(length)
                 Select Case type
-                    Case &H26
-                        Select Case length
-                            Case 1 : Return CShort(data(0))
-                            Case 2 : Return BitConverter.ToInt16(data, 0)
-                            Case 4 : Return BitConverter.ToInt32(data, 0)
-                        End Select
-                        Return BitConverter.ToInt64(data, 0)
-                    Case &H6D : Return If(length = 4, CDbl(BitConverter.ToSingle(data, 0)), BitConverter.ToDouble(data, 0))
-                    Case &H68 : Return data(0) <> 0
+                    Case &H26 : Return If(length = 4, CObj(BitConverter.ToInt32(data, 0)), BitConverter.ToInt64(data, 0))
+                    Case &H6D : Return BitConverter.ToDouble(data, 0)
                 End Select
                 Return BaseDate.AddDays(BitConverter.ToInt32(data, 0)).AddMilliseconds(Math.Round(BitConverter.ToUInt32(data, 4) * 10 / 3.0))
         End Select
@@ -303,11 +296,9 @@ Public Class TdsSession
 
 #Region "Results"
     Private Enum Kind
-        Int16
         Int32
         Int64
         Float
-        Bit
         DateTime
         Text
     End Enum
@@ -321,11 +312,9 @@ Public Class TdsSession
             m_out.Write(0) ' user type
             m_out.Write(CUShort(1)) ' nullable
             Select Case kinds(i)
-                Case Kind.Int16 : m_out.Write(New Byte() {&H26, 2})
                 Case Kind.Int32 : m_out.Write(New Byte() {&H26, 4})
                 Case Kind.Int64 : m_out.Write(New Byte() {&H26, 8})
                 Case Kind.Float : m_out.Write(New Byte() {&H6D, 8})
-                Case Kind.Bit : m_out.Write(New Byte() {&H68, 1})
                 Case Kind.DateTime : m_out.Write(New Byte() {&H6F, 8})
                 Case Kind.Text
                     m_out.Write(CByte(&HE7)) : m_out.Write(UShort.MaxValue) : m_out.Write(Collation)
@@ -342,11 +331,9 @@ Public Class TdsSession
     End Sub
 
     Private Shared Function KindOf(ByVal type As Type) As Kind
-        If type Is GetType(Short) Then Return Kind.Int16
         If type Is GetType(Integer) Then Return Kind.Int32
         If type Is GetType(Long) Then Return Kind.Int64
         If type Is GetType(Double) OrElse type Is GetType(Single) OrElse type Is GetType(Decimal) Then Return Kind.Float
-        If type Is GetType(Boolean) Then Return Kind.Bit
         If type Is GetType(Date) Then Return Kind.DateTime
         Return Kind.Text
     End Function
@@ -368,11 +355,9 @@ Public Class TdsSession
             Return
         End If
         Select Case kind
-            Case Kind.Int16 : m_out.Write(CByte(2)) : m_out.Write(Convert.ToInt16(value))
             Case Kind.Int32 : m_out.Write(CByte(4)) : m_out.Write(Convert.ToInt32(value))
             Case Kind.Int64 : m_out.Write(CByte(8)) : m_out.Write(Convert.ToInt64(value))
             Case Kind.Float : m_out.Write(CByte(8)) : m_out.Write(Convert.ToDouble(value))
-            Case Kind.Bit : m_out.Write(CByte(1)) : m_out.Write(CByte(If(CBool(value), 1, 0)))
             Case Kind.DateTime
                 Dim d As Date = CDate(value)
                 Dim days As Integer = (d.Date - BaseDate).Days
