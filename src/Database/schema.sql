@@ -52,27 +52,17 @@ CREATE TABLE work_space_item_hitrank_perloc (item_code nvarchar(50), lct_code nv
 -- History archive: each *_hist / *_archive table is its source's columns, in order, then log_date
 CREATE TABLE inventory (idx int, item_id int, item_code nvarchar(50), uom nvarchar(20), actual_qty float,
     reserve_qty float, available_qty float, company_id int);
-CREATE TABLE inventory_hist (idx int, item_id int, item_code nvarchar(50), uom nvarchar(20), actual_qty float,
-    reserve_qty float, available_qty float, company_id int, log_date datetime);
 CREATE TABLE inventory_detail (idx int, item_id int, item_code nvarchar(50), uom nvarchar(20),
     actual_qty float, reserve_qty float, available_qty float, company_id int);
-CREATE TABLE inventory_detail_hist (idx int, item_id int, item_code nvarchar(50), uom nvarchar(20),
-    actual_qty float, reserve_qty float, available_qty float, company_id int, log_date datetime);
-CREATE TABLE item_hit_rank_archive (item_code nvarchar(50), item_uom nvarchar(20), hit bigint,
-    accum_qty float, rank_desc nvarchar(50), company_id int, log_date datetime);
-CREATE TABLE item_hitrank_perloc_archive (item_code nvarchar(50), item_uom nvarchar(20),
-    lct_code nvarchar(50), hit int, company_id int, accum_qty float, rank_desc nvarchar(50), log_date datetime);
-CREATE TABLE location_hit_rank_archive (lct_code nvarchar(50), hit bigint, rank_desc nvarchar(50),
-    log_date datetime);
 CREATE TABLE label_format (label_id int, print_item_type int, position_x float, position_y float,
     font_size float, paper_width float, paper_height float, char_limit int, orientation int,
     picture_oid int, free_text nvarchar(200), enable_barcode int, label_name nvarchar(100),
     font_type nvarchar(50), label_type int, company_id int, printer_name nvarchar(100),
     print_func_type int, last_modified datetime, label_oid int, paper_source nvarchar(50),
     paper_orientation int);
-CREATE TABLE label_format_archive (label_id int, print_item_type int, position_x float, position_y float,
-    font_size float, paper_width float, paper_height float, char_limit int, orientation int,
-    picture_oid int, free_text nvarchar(200), enable_barcode int, label_name nvarchar(100),
-    font_type nvarchar(50), label_type int, company_id int, printer_name nvarchar(100),
-    print_func_type int, last_modified datetime, label_oid int, paper_source nvarchar(50),
-    paper_orientation int, log_date datetime);
+SELECT *, CAST(NULL AS datetime) AS log_date INTO inventory_hist FROM inventory WHERE 1 = 0;
+SELECT *, CAST(NULL AS datetime) AS log_date INTO inventory_detail_hist FROM inventory_detail WHERE 1 = 0;
+SELECT *, CAST(NULL AS datetime) AS log_date INTO item_hit_rank_archive FROM item_hit_rank WHERE 1 = 0;
+SELECT *, CAST(NULL AS datetime) AS log_date INTO item_hitrank_perloc_archive FROM item_hitrank_perloc WHERE 1 = 0;
+SELECT *, CAST(NULL AS datetime) AS log_date INTO label_format_archive FROM label_format WHERE 1 = 0;
+SELECT *, CAST(NULL AS datetime) AS log_date INTO location_hit_rank_archive FROM location_hit_rank WHERE 1 = 0;
