@@ -10,7 +10,7 @@ Imports System.IO
 Imports Microsoft.VisualBasic.DateAndTime
 
 Public Class clsAlertScanner
-    Public m_dbConn As New System.Data.SqlClient.SqlConnection("Data Source=LOCALHOST\ESTOCKCARD3;Initial Catalog=eStock; USER ID='sa'; Password='<password>' ")
+    Public m_dbConn As New System.Data.SqlClient.SqlConnection(ConfigurationManager.ConnectionStrings("eStock")?.ConnectionString)
     Public g_SQLServerServiceName As String = "SQL Server (ESTOCKCARD3)"
     Private m_dstemp As DataSet
     Private m_sqlAdapter As New System.Data.SqlClient.SqlDataAdapter
@@ -329,7 +329,7 @@ Public Class clsAlertScanner
             m_strbuilderSQL.Append(" and b.serial_no = c.serial_no and a.company_id = b.company_id")
             m_strbuilderSQL.Append(" and b.qty <> 0 and datediff(day, getdate(), b.expiry_date)>= 0")
             m_strbuilderSQL.Append(" and ( ")      'The % equation is based on the produced date. Incase the data imported the produce date is just a foundation date.
-            m_strbuilderSQL.Append(" (( cast(datediff(day, getdate(), b.expiry_date) as float)/ cast(datediff(day, b.produce_date, b.expiry_date)as float )) * 100)<=")
+            m_strbuilderSQL.Append(" (( cast(datediff(day, getdate(), b.expiry_date) as float)/ nullif(cast(datediff(day, b.produce_date, b.expiry_date)as float ), 0)) * 100)<=")
             m_strbuilderSQL.Append(" cast((select parameter1 from alert_parameter where alert_id = a.alert_id and company_id = a.company_id) as float)")
             m_strbuilderSQL.Append(" or datediff(day, b.produce_date, b.expiry_date) =0 );")
 
@@ -501,6 +501,7 @@ Public Class clsAlertScanner
                 m_dbConn.Close()
                 Return False
             End If
+            m_dbConn.Close()
         Catch ex As Exception
             If m_dbConn.State = ConnectionState.Open Then
                 m_dbConn.Close()
@@ -577,6 +578,9 @@ Public Class clsAlertScanner
                 Catch ex As Exception
                     EventLog.WriteEntry("EStockCardAlertService Log", "Send Email Exception." & ex.ToString, EventLogEntryType.Error)
                     Return False
+                Finally
+                    message.Dispose()
+                    If smtp IsNot Nothing Then smtp.Dispose()
                 End Try
             Next
             Return True

@@ -25,16 +25,19 @@ Public Class clsEStockScheduler
     ''' </summary>
     Private g_InstanceName As String = "ESTOCKCARD3"
 
-    Private g_ConnString As String = "Data Source=LOCALHOST\ESTOCKCARD3;Initial Catalog=eStock; USER ID='sa'; Password='<password>' "
+    ''' <summary>
+    ''' The connection string named eStock in the host program's configuration file.
+    ''' </summary>
+    Private g_ConnString As String = System.Configuration.ConfigurationManager.ConnectionStrings("eStock")?.ConnectionString
     ''' <summary>
     ''' Shared by every method. GetBackupConfig, the ranking steps and the history steps replace it
     ''' with a new connection built from the same string.
     ''' </summary>
     Private m_dbConn As New SqlConnection(g_ConnString)
 
-    Private g_User As String = "sa"
-    Private g_SaPassword As String = "<password>"
-    Private g_DBInstance As String = "LOCALHOST\ESTOCKCARD3"
+    Private g_User As String = New SqlConnectionStringBuilder(g_ConnString).UserID
+    Private g_SaPassword As String = New SqlConnectionStringBuilder(g_ConnString).Password
+    Private g_DBInstance As String = New SqlConnectionStringBuilder(g_ConnString).DataSource
 
 
 #Region "Backup & Maintenance related"
@@ -78,6 +81,7 @@ Public Class clsEStockScheduler
             End If
         Catch err As SqlClient.SqlException
             EventLog.WriteEntry("EStockSchedular Log", err.Message, EventLogEntryType.Error)
+            Ret = False
         Finally
             If OpenConnection Then
                 dbset.Close()
@@ -283,15 +287,14 @@ Public Class clsEStockScheduler
         isDir = My.Computer.FileSystem.DirectoryExists(g_strBackupDir)
         If isDir = False Then
             Try
-                ' Creates the backup folder when it is absent. An error here is caught and not
-                ' reported from this point.
+                ' Creates the backup folder when it is absent.
                 My.Computer.FileSystem.CreateDirectory(g_strBackupDir)
             Catch err As Exception
-
+                Return MaintenanceTaskStatus.CannotCreateBackupFolder
             End Try
         End If
         isDir = False
-        Return MaintenanceTaskStatus.CannotCreateBackupFolder
+        Return MaintenanceTaskStatus.Success
     End Function
     Private Function FirstOfMonth(ByVal dteDate As Date) As Date
         'Create a date value for the 1st of the month, based on the incoming date
@@ -403,7 +406,7 @@ Public Class clsEStockScheduler
 
             '2) verify backup config
             '   a)make sure backup directory is here
-            VerifyBackupConfig()
+            If VerifyBackupConfig() <> MaintenanceTaskStatus.Success Then Return MaintenanceTaskStatus.CannotCreateBackupFolder
 
             '3) Retrieve database file name follow the backup plan selected
             Dim FileNames As ArrayList = GetDatabaseFileName(g_OptionBackupPlan)
@@ -419,6 +422,7 @@ Public Class clsEStockScheduler
                     DBInstance = "MSSQL.1"
                 End If
                 sResult = Nothing
+                regkey.Close()
             End If
 
             'Using the above instance, we can retrieve the backupdirectory as follow
@@ -442,9 +446,7 @@ Public Class clsEStockScheduler
 
                         '5) check file existence
                         If File.Exists(bakfilename) Then
-                            ' UICancelOption.ThrowException is the 3-argument overload's default; Mono's
-                            ' 3-argument overload deletes a directory of that name instead of the file.
-                            My.Computer.FileSystem.DeleteFile(bakfilename, FileIO.UIOption.AllDialogs, FileIO.RecycleOption.DeletePermanently, FileIO.UICancelOption.ThrowException)
+                            My.Computer.FileSystem.DeleteFile(bakfilename)
                         End If
 
                         '6) run backup database sql
@@ -460,12 +462,13 @@ Public Class clsEStockScheduler
                         ' Overwriting is allowed, so a name reused by the rotation, such as last
                         ' week's same weekday, replaces the older copy.
                         My.Computer.FileSystem.CopyFile(dir & "\" & fname & ".bak", g_strBackupDir & fname & ".bak", True)
-                        My.Computer.FileSystem.DeleteFile(dir & "\" & fname & ".bak", FileIO.UIOption.AllDialogs, FileIO.RecycleOption.DeletePermanently, FileIO.UICancelOption.ThrowException)
+                        My.Computer.FileSystem.DeleteFile(dir & "\" & fname & ".bak")
                         fname = Nothing
                     Next
                     dcmd.Dispose()
                 End If
                 dir = Nothing
+                regkey.Close()
             End If
             regkey = Nothing
             FileNames = Nothing
@@ -566,26 +569,26 @@ Public Class clsEStockScheduler
                             r("percentage_hit") = Math.Round((acc / sum), 2) * 100
                             ' Picks the first hit_rank band where value_frm <= percentage <=
                             ' value_to. The bands for the company must cover every percentage that
-                            ' can occur up to 100. With no match, the (0) index throws an
-                            ' exception that is not a SqlException.
+                            ' can occur up to 100. With no match, the (0) index throws and the
+                            ' step fails.
                             r("rank_desc") = ds_period.Tables("item_rank").Select("value_frm <=" & r("percentage_hit").ToString & " and  " & r("percentage_hit").ToString & "<= value_to ")(0)("rank_desc").ToString
                             ' Text values go inside quoted literals, so they pass through
                             ' FixString.
-                            cm.CommandText = "Insert into work_space_item_hit_rank (item_code, rank_desc, company_id) values ('" + FixString(r("item_code").ToString) + "', '" + FixString(r("rank_desc").ToString) + "', " & company_id & ");"
+                            cm.CommandText = "Insert into work_space_item_hit_rank (item_code, item_uom, rank_desc, company_id) values ('" + FixString(r("item_code").ToString) + "', '" + FixString(r("item_uom").ToString) + "', '" + FixString(r("rank_desc").ToString) + "', " & company_id & ");"
                             cm.CommandTimeout = 3600
                             cm.ExecuteNonQuery()
                         Else
                             r("percentage_hit") = 0
                             r("rank_desc") = "Z"
                             'store the null percentage hit item into worspace...after that, will delete all of
-                            cm.CommandText = "Insert into work_space_item_hit_rank (item_code, rank_desc, company_id) values ('" + FixString(r("item_code").ToString) + "','Z', " & company_id & ");"
+                            cm.CommandText = "Insert into work_space_item_hit_rank (item_code, item_uom, rank_desc, company_id) values ('" + FixString(r("item_code").ToString) + "', '" + FixString(r("item_uom").ToString) + "','Z', " & company_id & ");"
                             cm.CommandTimeout = 3600
                             cm.ExecuteNonQuery()
                         End If
                         r = Nothing
                     Next
                     '1) update in workspace table into hitrank table
-                    cm.CommandText = " Update item_hit_rank set rank_desc=work_space_item_hit_rank.rank_desc from work_space_item_hit_rank where work_space_item_hit_rank.item_code=item_hit_rank.item_code and item_hit_rank.company_id=" & company_id & ";"
+                    cm.CommandText = " Update item_hit_rank set rank_desc=work_space_item_hit_rank.rank_desc from work_space_item_hit_rank where work_space_item_hit_rank.item_code=item_hit_rank.item_code and work_space_item_hit_rank.item_uom=item_hit_rank.item_uom and item_hit_rank.company_id=" & company_id & ";"
                     cm.CommandTimeout = 3600
                     cm.ExecuteNonQuery()
                     '2)truncate all the record of work_space_item_hit_rank table
@@ -604,9 +607,7 @@ Public Class clsEStockScheduler
             sda.Dispose()
             m_dbConn.Close()
             Return MaintenanceTaskStatus.Success
-        Catch err As SqlException
-            ' Only a SqlException is mapped to a failure status. Any other exception propagates to
-            ' the caller.
+        Catch err As Exception
             m_dbConn.Close()
             Return MaintenanceTaskStatus.FailedAtUpdateItemRank
         End Try
@@ -717,7 +718,7 @@ Public Class clsEStockScheduler
             sda.Dispose()
             m_dbConn.Close()
             Return MaintenanceTaskStatus.Success
-        Catch err As SqlException
+        Catch err As Exception
             m_dbConn.Close()
             Return MaintenanceTaskStatus.FailedAtUpdateLocRank
         End Try
@@ -805,14 +806,14 @@ Public Class clsEStockScheduler
                         If acc > 0 Then
                             r("percentage_hit") = Math.Round((acc / sum), 2) * 100
                             r("rank_desc") = ds_period.Tables("item_rank").Select("value_frm <=" & r("percentage_hit").ToString & " and " & r("percentage_hit").ToString & " <= value_to ")(0)("rank_desc").ToString
-                            cm.CommandText = "Insert into work_space_item_hitrank_perloc (item_code, lct_code, rank_desc, company_id) values ('" + FixString(r("item_code").ToString) + "', '" + FixString(r("lct_code").ToString) + "', '" + FixString(r("rank_desc").ToString) + "', " & company_id & ");"
+                            cm.CommandText = "Insert into work_space_item_hitrank_perloc (item_code, item_uom, lct_code, rank_desc, company_id) values ('" + FixString(r("item_code").ToString) + "', '" + FixString(r("item_uom").ToString) + "', '" + FixString(r("lct_code").ToString) + "', '" + FixString(r("rank_desc").ToString) + "', " & company_id & ");"
                             cm.CommandTimeout = 3600
                             cm.ExecuteNonQuery()
                         Else
                             r("percentage_hit") = 100
                             r("rank_desc") = "Z"
                             'store the null percentage hit item into worspace...after that, will delete all of
-                            cm.CommandText = "Insert into work_space_item_hitrank_perloc (item_code, lct_code, rank_desc, company_id) values ('" + FixString(r("item_code").ToString) + "', '" + FixString(r("lct_code").ToString) + "','Z', " & company_id & ");"
+                            cm.CommandText = "Insert into work_space_item_hitrank_perloc (item_code, item_uom, lct_code, rank_desc, company_id) values ('" + FixString(r("item_code").ToString) + "', '" + FixString(r("item_uom").ToString) + "', '" + FixString(r("lct_code").ToString) + "','Z', " & company_id & ");"
                             cm.CommandTimeout = 3600
                             cm.ExecuteNonQuery()
                         End If
@@ -824,6 +825,7 @@ Public Class clsEStockScheduler
                     cm.CommandText = " Update item_hitrank_perloc set rank_desc=work_space_item_hitrank_perloc.rank_desc " & _
                                      " from work_space_item_hitrank_perloc" & _
                                      " where work_space_item_hitrank_perloc.item_code= item_hitrank_perloc.item_code" & _
+                                     " and work_space_item_hitrank_perloc.item_uom = item_hitrank_perloc.item_uom" & _
                                      " and item_hitrank_perloc.company_id=" & company_id & _
                                      " and  item_hitrank_perloc.lct_code = work_space_item_hitrank_perloc.lct_code ;"
                     cm.CommandTimeout = 3600
@@ -845,7 +847,7 @@ Public Class clsEStockScheduler
             ds_company.Dispose()
             m_dbConn.Close()
             Return MaintenanceTaskStatus.Success
-        Catch err As SqlException
+        Catch err As Exception
             m_dbConn.Close()
             Return MaintenanceTaskStatus.FailedAtUpdateItemPerLocRank
         End Try

@@ -14,8 +14,8 @@ Public Class BackupTests
         Dim serverDir As String = CStr(Registry.LocalMachine.OpenSubKey("SOFTWARE\Microsoft\Microsoft SQL Server\" & instance & "\MSSQLServer").GetValue("BackupDirectory"))
         Dim folder As String = SchedulerTests.NewSystemRow("Plan1")
         Dim msg As String = Nothing
-        ' A target folder that cannot be made fails the copy and leaves the server's file behind ...
-        Exec("update chronos_system set data_backup_dir = '/proc/estock'")
+        ' A target folder that takes no files fails the copy and leaves the server's file behind ...
+        Exec("update chronos_system set data_backup_dir = '/proc'")
         Assert.Equal(Status.FailedAtBackup, New clsEStockScheduler().DoDataBackup(msg))
         Assert.NotEmpty(msg)
         Assert.Single(Directory.GetFiles(serverDir, "*.bak"))

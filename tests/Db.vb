@@ -2,7 +2,7 @@ Imports System.Data.SqlClient
 
 ''' <summary>Test data access, through the same SQL Server instance and database as the library.</summary>
 Public Module Db
-    Public Const ConnectionString As String = "Data Source=LOCALHOST\ESTOCKCARD3;Initial Catalog=eStock; USER ID='sa'; Password='<password>' "
+    Public ReadOnly ConnectionString As String = System.Configuration.ConfigurationManager.ConnectionStrings("eStock").ConnectionString
     Public ReadOnly TriggerTables As String() = {"alert_trigger_msg_inventory", "alert_trigger_msg_shelf_life", "alert_trigger_msg_reserve"}
 
     ''' <summary>Runs sql with values bound to @p0, @p1, ...; returns the rows affected.</summary>

@@ -46,7 +46,7 @@ Public Class SchedulerTests
         Assert.False(scheduler.IsColumnExists(New SqlConnection(ConnectionString), "chronos_system", "no_such_column"))
     End Sub
 
-    ''' <summary>Bands A (0-50), B (51-80), C (81-100) per company and type; company 2's items are ranked A2, B2, C2.</summary>
+    ''' <summary>Bands A (0-50), B (51-80), C (81-100) per company and type; company 2's items are ranked A2, B2, C2. Item X comes in two units.</summary>
     Public Shared Sub SetUpRanks()
         Clear("company_profile", "hit_rank", "item_hit_rank", "location_hit_rank", "item_hitrank_perloc")
         Exec("insert into company_profile (id, company_name) values (1, 'Acme'), (2, 'Beta')")
@@ -55,17 +55,17 @@ Public Class SchedulerTests
                  band(0), band(1), "A" & band(2), "B" & band(2), "C" & band(2))
         Next
         For Each company As Integer In {1, 2}
-            Exec("insert into item_hit_rank (item_code, item_uom, hit, company_id) values ('X', 'PCS', 50, @p0), ('Y''Q', 'PCS', 30, @p0), ('Z', 'PCS', 20, @p0)", company)
+            Exec("insert into item_hit_rank (item_code, item_uom, hit, company_id) values ('X', 'PCS', 50, @p0), ('Y''Q', 'PCS', 30, @p0), ('X', 'BOX', 20, @p0)", company)
         Next
         Exec("insert into location_hit_rank (lct_code, hit) values ('L1', 50), ('L''2', 30), ('L3', 20)")
-        Exec("insert into item_hitrank_perloc (item_code, item_uom, lct_code, hit, company_id) values ('X', 'PCS', 'L1', 50, 1), ('Y''Q', 'PCS', 'L1', 30, 1), ('X', 'PCS', 'L3', 20, 1)")
+        Exec("insert into item_hitrank_perloc (item_code, item_uom, lct_code, hit, company_id) values ('X', 'PCS', 'L1', 50, 1), ('Y''Q', 'PCS', 'L1', 30, 1), ('X', 'PCS', 'L3', 15, 1), ('X', 'BOX', 'L1', 5, 1)")
     End Sub
 
     ''' <summary>The ranks that SetUpRanks' hits and bands give.</summary>
     Public Shared Sub AssertRanked()
-        Assert.Equal({"1 X A", "1 Y'Q B", "1 Z C", "2 X A2", "2 Y'Q B2", "2 Z C2"}, Ranks("select company_id, item_code, rank_desc from item_hit_rank"))
+        Assert.Equal({"1 X BOX C", "1 X PCS A", "1 Y'Q PCS B", "2 X BOX C2", "2 X PCS A2", "2 Y'Q PCS B2"}, Ranks("select company_id, item_code, item_uom, rank_desc from item_hit_rank"))
         Assert.Equal({"L'2 B", "L1 A", "L3 C"}, Ranks("select lct_code, rank_desc from location_hit_rank"))
-        Assert.Equal({"X L1 A", "X L3 C", "Y'Q L1 B"}, Ranks("select item_code, lct_code, rank_desc from item_hitrank_perloc"))
+        Assert.Equal({"X BOX L1 C", "X PCS L1 A", "X PCS L3 C", "Y'Q PCS L1 B"}, Ranks("select item_code, item_uom, lct_code, rank_desc from item_hitrank_perloc"))
     End Sub
 
     Private Shared Function Ranks(ByVal sql As String) As String()

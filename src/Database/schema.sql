@@ -44,10 +44,11 @@ CREATE TABLE item_hit_rank (item_code nvarchar(50), item_uom nvarchar(20), hit b
 CREATE TABLE location_hit_rank (lct_code nvarchar(50), hit bigint, rank_desc nvarchar(50));
 CREATE TABLE item_hitrank_perloc (item_code nvarchar(50), item_uom nvarchar(20), lct_code nvarchar(50),
     hit int, company_id int, accum_qty float, rank_desc nvarchar(50));
-CREATE TABLE work_space_item_hit_rank (item_code nvarchar(50), rank_desc nvarchar(50), company_id int);
+CREATE TABLE work_space_item_hit_rank (item_code nvarchar(50), item_uom nvarchar(20), rank_desc nvarchar(50),
+    company_id int);
 CREATE TABLE work_space_location_hit_rank (lct_code nvarchar(50), rank_desc nvarchar(50));
-CREATE TABLE work_space_item_hitrank_perloc (item_code nvarchar(50), lct_code nvarchar(50),
-    rank_desc nvarchar(50), company_id int);
+CREATE TABLE work_space_item_hitrank_perloc (item_code nvarchar(50), item_uom nvarchar(20),
+    lct_code nvarchar(50), rank_desc nvarchar(50), company_id int);
 
 -- History archive: each *_hist / *_archive table is its source's columns, in order, then log_date
 CREATE TABLE inventory (idx int, item_id int, item_code nvarchar(50), uom nvarchar(20), actual_qty float,

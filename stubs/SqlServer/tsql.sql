@@ -26,13 +26,6 @@ CREATE OR REPLACE FUNCTION tsql.textplus(a text, b text) RETURNS text
 DROP OPERATOR IF EXISTS tsql.+ (text, text);
 CREATE OPERATOR tsql.+ (LEFTARG = text, RIGHTARG = text, FUNCTION = tsql.textplus);
 
--- float division by zero gives NULL, as with ANSI_WARNINGS off, so a predicate OR-ed beside it
--- still decides.
-CREATE OR REPLACE FUNCTION tsql.floatdiv(a float8, b float8) RETURNS float8
-    LANGUAGE sql IMMUTABLE STRICT AS 'SELECT a OPERATOR(pg_catalog./) nullif(b, 0)';
-DROP OPERATOR IF EXISTS tsql./ (float8, float8);
-CREATE OPERATOR tsql./ (LEFTARG = float8, RIGHTARG = float8, FUNCTION = tsql.floatdiv);
-
 -- sum of an int column is int, and of a bigint column bigint.
 DROP AGGREGATE IF EXISTS tsql.sum(int4);
 CREATE AGGREGATE tsql.sum(int4) (SFUNC = int4pl, STYPE = int4);
