@@ -35,9 +35,10 @@ Public Class clsEStockScheduler
     ''' </summary>
     Private m_dbConn As New SqlConnection(g_ConnString)
 
-    Private g_User As String = New SqlConnectionStringBuilder(g_ConnString).UserID
-    Private g_SaPassword As String = New SqlConnectionStringBuilder(g_ConnString).Password
-    Private g_DBInstance As String = New SqlConnectionStringBuilder(g_ConnString).DataSource
+    Private g_ConnStringParts As New SqlConnectionStringBuilder(g_ConnString)
+    Private g_User As String = g_ConnStringParts.UserID
+    Private g_SaPassword As String = g_ConnStringParts.Password
+    Private g_DBInstance As String = g_ConnStringParts.DataSource
 
 
 #Region "Backup & Maintenance related"
