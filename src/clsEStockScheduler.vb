@@ -521,6 +521,9 @@ Public Class clsEStockScheduler
             cm.CommandType = CommandType.Text
             cm.CommandTimeout = 3600
             sda.SelectCommand = cm
+            ' Drops what a failed run left in the work space, so that no stale rank is joined.
+            cm.CommandText = "TRUNCATE table work_space_item_hit_rank;"
+            cm.ExecuteNonQuery()
             Dim ds_company As New DataSet
             sda.SelectCommand.CommandText = " select id from company_profile;"
             sda.Fill(ds_company, "company")
@@ -649,6 +652,9 @@ Public Class clsEStockScheduler
             cm.CommandTimeout = 3600
             Dim sda As New SqlDataAdapter
             sda.SelectCommand = cm
+            ' Drops what a failed run left in the work space, so that no stale rank is joined.
+            cm.CommandText = "TRUNCATE table work_space_location_hit_rank;"
+            cm.ExecuteNonQuery()
             Dim sum As Double = 0.0
             Dim dr As SqlDataReader
 
@@ -760,6 +766,9 @@ Public Class clsEStockScheduler
             cm.CommandType = CommandType.Text
             cm.CommandTimeout = 3600
             sda.SelectCommand = cm
+            ' Drops what a failed run left in the work space, so that no stale rank is joined.
+            cm.CommandText = "TRUNCATE table work_space_item_hitrank_perloc;"
+            cm.ExecuteNonQuery()
             Dim ds_company As New DataSet
             sda.SelectCommand.CommandText = " select id from company_profile;"
             sda.Fill(ds_company, "company")
