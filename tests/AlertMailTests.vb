@@ -28,6 +28,10 @@ Public Class AlertMailTests
         Return Directory.GetFiles(MailDir).Select(Function(f) File.ReadAllText(f).Replace("=" & vbCrLf, "").Replace("=" & vbLf, "")).ToArray()
     End Function
 
+    Private Shared Function Unsent() As Integer
+        Return TriggerTables.Sum(Function(table) Query("select id from " & table & " where email_sent = 0").Rows.Count)
+    End Function
+
     <Fact>
     Public Sub SendsOneDigestPerRecipientAndMarksItSent()
         Dim alerts As clsAlertScanner = Setup(2525)
@@ -44,9 +48,7 @@ Public Class AlertMailTests
         Assert.DoesNotContain("INVB", ann) : Assert.DoesNotContain("Item Locked", ann)
         Assert.Contains("INVB", bob) : Assert.Contains("Item Locked", bob) : Assert.Contains("RSB", bob)
         Assert.DoesNotContain("INVA", bob) : Assert.DoesNotContain("SLA", bob)
-        For Each table As String In TriggerTables
-            Assert.Equal(0, Query("select id from " & table & " where email_sent = 0").Rows.Count)
-        Next
+        Assert.Equal(0, Unsent())
         alerts.SendAlertMsgToMailBox()
         Assert.Equal(2, Mails().Length)
     End Sub
@@ -64,6 +66,6 @@ Public Class AlertMailTests
         closed.Stop()
         scanner = Setup(port)
         Assert.False(scanner.SendAlertMsgToMailBox())
-        Assert.Equal(4, Query("select id from alert_trigger_msg_inventory where email_sent = 0 union all select id from alert_trigger_msg_shelf_life where email_sent = 0 union all select id from alert_trigger_msg_reserve where email_sent = 0").Rows.Count)
+        Assert.Equal(4, Unsent())
     End Sub
 End Class

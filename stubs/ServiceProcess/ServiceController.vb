@@ -6,12 +6,7 @@ Imports Microsoft.Win32
 
 Public Enum ServiceControllerStatus
     Stopped = 1
-    StartPending = 2
-    StopPending = 3
     Running = 4
-    ContinuePending = 5
-    PausePending = 6
-    Paused = 7
 End Enum
 
 Public Class ServiceController
